@@ -168,7 +168,6 @@ Public Class Form1
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        On Error Resume Next
         If Dir(System.IO.Path.GetTempPath & "MEDIA-DOWNLOAD-LIST2\downloading-" & now1 & "-" & Label1.Text & ".txt") = "" Then
 
         Else
