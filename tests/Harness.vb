@@ -6,24 +6,30 @@
 Public Class Harness
     Implements IDisposable
 
-    Public Const Argument As String = "7---TITLE---Tom%20%26amp%3B%20Jerry---TITLE---4170"
+    Private Const Argument As String = "7---TITLE---Tom%20%26amp%3B%20Jerry---TITLE---4170"
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "player-" & Guid.NewGuid().ToString("N"))
     Public Player As Process
     Private source As Process
 
-    ' Writes <id>.mp3, MPEG-1 Layer III frame headers at 192 kbit/s and padding that last the given seconds.
-    Public Function Serve(ByVal id As String, ByVal seconds As Integer) As Byte()
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(Folder, "tracks"))
+    End Sub
+
+    ' Serves as id 7 a track of MPEG-1 Layer III frame headers at 192 kbit/s and padding that lasts the given seconds,
+    ' and starts Player on it; returns its window once it previews.
+    Public Function StartPreview(ByVal seconds As Integer) As String
         Dim track(seconds * 24000 - 1) As Byte
         For i = 0 To track.Length - 3 Step 626
             track(i) = 255 : track(i + 1) = 251 : track(i + 2) = 176
         Next
-        Directory.CreateDirectory(Path.Combine(Folder, "tracks"))
-        File.WriteAllBytes(Path.Combine(Folder, "tracks", id & ".mp3"), track)
-        Return track
+        File.WriteAllBytes(Path.Combine(Folder, "tracks", "7.mp3"), track)
+        Dim window = Start()
+        WaitForTitle(window, "^Previewing")
+        Return window
     End Function
 
     ' Starts the music source and Player with the argument; returns Player's window.
-    Public Function Start(ByVal argument As String) As String
+    Public Function Start() As String
         Dim helper = Path.Combine(Folder, ":", "Internet Music Downloader")
         Directory.CreateDirectory(helper)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "download_mp3.exe"), Path.Combine(helper, "download_mp3.exe"))
@@ -33,7 +39,7 @@ Public Class Harness
         port.Stop()
         source = Launch("MusicSource.exe", """" & Path.Combine(Folder, "tracks") & """ " & number, number)
         source.StandardOutput.ReadLine()
-        Player = Launch("Player.exe", argument, number)
+        Player = Launch("Player.exe", Argument, number)
         Return WaitFor("^Connecting to host, please wait\.\.\.$")
     End Function
 

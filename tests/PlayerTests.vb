@@ -4,7 +4,7 @@ Public Class StartAndClose
     <Fact>
     Public Sub StartLaysOutAFixedWindowThatWaitsForTheHost()
         Using run As New Harness
-            Dim window = run.Start(Harness.Argument)
+            Dim window = run.Start()
             Harness.WaitFor("^4170$")
             Dim sizes = Regex.Matches(Harness.Run("xprop", "-id " & window & " WM_NORMAL_HINTS"), "(minimum|maximum) size: (\d+ by \d+)")
             Assert.Equal(2, sizes.Count)
@@ -21,7 +21,7 @@ Public Class StartAndClose
                 File.WriteAllText(Path.Combine(list, "7", i & ".txt"), "")
             Next
             Directory.CreateDirectory(Path.Combine(list, "8"))
-            Dim window = run.Start(Harness.Argument)
+            Dim window = run.Start()
             Harness.Keys(window, "key Escape")
             Assert.True(run.Player.WaitForExit(10000))
             Assert.False(Directory.Exists(Path.Combine(list, "7")))
@@ -39,8 +39,7 @@ Public Class Preview
     <Fact>
     Public Sub TitleShowsPositionLengthAndBitrateOfTheServedTrack()
         Using run As New Harness
-            run.Serve("7", 200)
-            Dim window = run.Start(Harness.Argument)
+            Dim window = run.StartPreview(200)
             Dim first = Harness.WaitForTitle(window, "^Previewing\.\.\. 00:0\d / 03:20 \(192 kbits\)$")
             Threading.Thread.Sleep(3000)
             Dim later = Harness.WaitForTitle(window, "^Previewing\.\.\. 00:\d\d / 03:20 \(192 kbits\)$")
@@ -51,9 +50,7 @@ Public Class Preview
     <Fact>
     Public Sub ClickPausesAndResumesAtThePosition()
         Using run As New Harness
-            run.Serve("7", 200)
-            Dim window = run.Start(Harness.Argument)
-            Harness.WaitForTitle(window, "^Previewing")
+            Dim window = run.StartPreview(200)
             Harness.Click(window, 200, 50)
             Dim paused = Harness.WaitForTitle(window, "^\[Paused\] 00:\d\d / 03:20$")
             Threading.Thread.Sleep(2000)
@@ -66,9 +63,8 @@ Public Class Preview
     <Fact>
     Public Sub TrackThatEndsStopsAtZero()
         Using run As New Harness
-            run.Serve("7", 3)
-            Dim window = run.Start(Harness.Argument)
-            Harness.WaitForTitle(window, "^Previewing\.\.\. 00:0\d / 00:03 \(192 kbits\)$")
+            Dim window = run.StartPreview(3)
+            Assert.Matches("^Previewing\.\.\. 00:0\d / 00:03 \(192 kbits\)$", Harness.X("getwindowname " & window))
             Harness.WaitForTitle(window, "^\[Stopped\] 00:00 / 00:03$")
         End Using
     End Sub
@@ -76,7 +72,7 @@ Public Class Preview
     <Fact>
     Public Sub IdTheSourceLacksStopsWithNoMedia()
         Using run As New Harness
-            Dim window = run.Start(Harness.Argument)
+            Dim window = run.Start()
             Harness.WaitForTitle(window, "^\[Stopped\] 00:00 / 00:00$")
         End Using
     End Sub
@@ -90,9 +86,7 @@ Public Class Save
     ' Sets the trial counter, starts a preview and clicks Save at the toolbar's right end.
     Private Sub ClickSave(ByVal counter As String)
         SaveSetting("IMD", "IMD", "IMD", counter)
-        run.Serve("7", 200)
-        Dim window = run.Start(Harness.Argument)
-        Harness.WaitForTitle(window, "^Previewing")
+        Dim window = run.StartPreview(200)
         Dim width = CInt(Regex.Match(Harness.X("getwindowgeometry --shell " & window), "WIDTH=(\d+)").Groups(1).Value)
         Harness.Click(window, width - 13, 12)
     End Sub
