@@ -16,8 +16,8 @@ Public Class StartAndClose
     Public Sub EscapeDeletesTheTrackFilesOfItsIdAndEnds()
         Using run As New Harness
             Dim list = Path.Combine(run.Folder, "MEDIA-DOWNLOAD-LIST2")
+            Directory.CreateDirectory(Path.Combine(list, "7"))
             For i = 1 To 8
-                Directory.CreateDirectory(Path.Combine(list, "7"))
                 File.WriteAllText(Path.Combine(list, "7", i & ".txt"), "")
             Next
             Directory.CreateDirectory(Path.Combine(list, "8"))
