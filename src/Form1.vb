@@ -129,11 +129,11 @@ Public Class Form1
         AxWindowsMediaPlayer1.uiMode = "full"
         AxWindowsMediaPlayer1.stretchToFit = True
 
-        Dim a As Long = (Me.Width - Me.ClientSize.Width) / 2
-        Dim b As Long = (Me.Height - Me.ClientSize.Height - (2 * a))
+        Dim borderWidth As Long = (Me.Width - Me.ClientSize.Width) / 2
+        Dim titleBarHeight As Long = (Me.Height - Me.ClientSize.Height - (2 * borderWidth))
         ToolStrip1.Width = Me.ClientRectangle.Width + 4
         AxWindowsMediaPlayer1.Width = Me.ClientRectangle.Width + 4
-        Me.Height = b + AxWindowsMediaPlayer1.Height + ToolStrip1.Height + a + 2
+        Me.Height = titleBarHeight + AxWindowsMediaPlayer1.Height + ToolStrip1.Height + borderWidth + 2
         ToolStrip1.Top = -1
         ToolStrip1.Left = -2
         AxWindowsMediaPlayer1.Left = -1
