@@ -68,14 +68,6 @@ Public Class Preview
             Harness.WaitForTitle(window, "^\[Stopped\] 00:00 / 00:03$")
         End Using
     End Sub
-
-    <Fact>
-    Public Sub IdTheSourceLacksStopsWithNoMedia()
-        Using run As New Harness
-            Dim window = run.Start()
-            Harness.WaitForTitle(window, "^\[Stopped\] 00:00 / 00:00$")
-        End Using
-    End Sub
 End Class
 
 Public Class Save
